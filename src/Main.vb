@@ -88,7 +88,7 @@ Module Main
                         ' The expression can span several lines. Trimmed lines are joined with no
                         ' separator until one ends with the closing right quote.
                         Do While Right(rec, 1) <> "'"
-                            lrec = mifFile.ReadLine
+                            lrec = mifFile.ReadLine.Trim
                             rec &= lrec
                         Loop
                         ' A repeated ID makes the mapping ambiguous, so the equation is marked
