@@ -1,5 +1,6 @@
 ''' <summary>
-''' The translator's rules, one case a branch, through /S as a user gives them.
+''' The translator's rules, one case a branch, through /S as a user gives them: a leaf and one
+''' operand first, then two operands, then three or more.
 ''' </summary>
 <Collection("Console")>
 Public Class TranslatorTests
@@ -18,11 +19,6 @@ Public Class TranslatorTests
     <InlineData("abs[char[x]]", "| x |")>
     <InlineData("abs[char[xy]]", "\left| \xy \right|")>
     <InlineData("sqrt[char[x]]", "\sqrt{x}")>
-    Public Sub UnaryAndLeafRules(expression As String, tex As String)
-        Assert.Equal(tex & Environment.NewLine, JobTests.Run("/S", expression).Output)
-    End Sub
-
-    <Theory>
     <InlineData("plus[char[a],pm[char[b]]]", "a \pm b")>
     <InlineData("plus[char[a],char[b]]", "a + b")>
     <InlineData("fract[char[a],char[b]]", "a/b")>
@@ -34,11 +30,6 @@ Public Class TranslatorTests
     <InlineData("power[char[e],times[char[i],char[t]]]", "e^{i t}")>
     <InlineData("substitution[char[f],equal[char[x],num[0,""0""]]]", "\left. f \right|_{x = 0}")>
     <InlineData("in[char[x],char[A]]", "{x \in A}")>
-    Public Sub BinaryRules(expression As String, tex As String)
-        Assert.Equal(tex & Environment.NewLine, JobTests.Run("/S", expression).Output)
-    End Sub
-
-    <Theory>
     <InlineData("sum[char[a],equal[char[i],char[1]],char[n]]", "\sum_{i = 1}^{n} a")>
     <InlineData("plus[char[a],minus[char[b]],char[c]]", "{a -b + c}")>
     <InlineData("indexes[1,2,x,i,jk,2]", "x_i_{jk}^2")>
@@ -48,7 +39,7 @@ Public Class TranslatorTests
     <InlineData("atop[char[a],char[b],char[c]]", "a \\ b \\ c")>
     <InlineData("equal[char[a],char[b],char[c]]", "a = b = c")>
     <InlineData("cup[char[A],char[B],char[C]]", "{A \cup B \cup C}")>
-    Public Sub ManyOperandRules(expression As String, tex As String)
+    Public Sub TranslatesEachRule(expression As String, tex As String)
         Assert.Equal(tex & Environment.NewLine, JobTests.Run("/S", expression).Output)
     End Sub
 
