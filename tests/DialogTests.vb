@@ -18,7 +18,7 @@ Public Class DialogTests
     End Function
 
     Private Shared Function StartProgram() As Process
-        Return Start("mono", """" & GetType(Main).Assembly.Location & """")
+        Return Start("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MIF2TeX.exe") & """")
     End Function
 
     <Fact>
@@ -27,8 +27,8 @@ Public Class DialogTests
         File.WriteAllLines(Path.Combine(folder, "doc.mif"), {"<ID 7>", "<MathFullForm `char[x]'", "<AFrame 7>"})
         Dim program As Process = StartProgram()
 
-        Assert.Equal(0, Finish(Start("xdotool", "search --sync --maxdepth 1 --name ^Open$ windowfocus --sync type --delay 20 " & Path.Combine(folder, "doc.mif"))))
-        Assert.Equal(0, Finish(Start("xdotool", "key Return search --sync --maxdepth 1 --name ^MIF2TeX$ windowfocus --sync key Return")))
+        Assert.Equal(0, Finish(Start("xdotool", "search --sync --onlyvisible --maxdepth 1 --name ^Open$ windowfocus --sync type --delay 20 " & Path.Combine(folder, "doc.mif"))))
+        Assert.Equal(0, Finish(Start("xdotool", "key Return search --sync --onlyvisible --maxdepth 1 --name ^MIF2TeX$ windowfocus --sync key Return")))
 
         Assert.Equal(0, Finish(program))
         Assert.Equal({"<ID 7>", "<MathFullForm `char[x]'", "<String `$ x $'", "> #MIF eqn ID 7: char[x]"}, File.ReadAllLines(Path.Combine(folder, "doc (parsed).mif")))
@@ -40,7 +40,7 @@ Public Class DialogTests
         File.WriteAllLines(Path.Combine(folder, "doc.mif"), {"<AFrame 7>"})
         Dim program As Process = StartProgram()
 
-        Assert.Equal(0, Finish(Start("xdotool", "search --sync --maxdepth 1 --name ^Open$ windowfocus --sync key Escape")))
+        Assert.Equal(0, Finish(Start("xdotool", "search --sync --onlyvisible --maxdepth 1 --name ^Open$ windowfocus --sync key Escape")))
 
         Assert.Equal(0, Finish(program))
         Assert.Equal({Path.Combine(folder, "doc.mif")}, Directory.GetFiles(folder))
