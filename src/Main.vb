@@ -218,7 +218,7 @@ Module Main
                             Case 1
                                 cmmd = "\left[" & f & "\right]"
                             Case 2
-                                cmmd = "\left{" & f & "\right}"
+                                cmmd = "\left\{" & f & "\right\}"
                         End Select
                     Case "lparen"
                         If r.Item(1) Like "([*]i#i[*])*" Then fstr = Mid(r.Item(1), 4, 1) Else fstr = 0
@@ -228,7 +228,7 @@ Module Main
                             Case 1
                                 cmmd = "\left[" & f & "\right."
                             Case 2
-                                cmmd = "\left{" & f & "\right."
+                                cmmd = "\left\{" & f & "\right."
                         End Select
                     Case "rparen"
                         If r.Item(1) Like "([*]i#i[*])*" Then fstr = Mid(r.Item(1), 4, 1) Else fstr = 0
@@ -238,7 +238,7 @@ Module Main
                             Case 1
                                 cmmd = "\left." & f & "\right]"
                             Case 2
-                                cmmd = "\left." & f & "\right}"
+                                cmmd = "\left." & f & "\right\}"
                         End Select
                     Case "abs"
                         If Len(f) = 1 Then

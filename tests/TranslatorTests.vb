@@ -13,9 +13,10 @@ Public Class TranslatorTests
     <InlineData("string[""\xA1\xb2 a\,b""]", "\text{\textdegree ?B2 a\,b}")>
     <InlineData("id[char[x]]", "\left(x\right)")>
     <InlineData("id[(*i1i*)char[x]]", "\left[x\right]")>
-    <InlineData("id[(*i2i*)char[x]]", "\left{x\right}")>
+    <InlineData("id[(*i2i*)char[x]]", "\left\{x\right\}")>
     <InlineData("lparen[(*i1i*)char[x]]", "\left[x\right.")>
-    <InlineData("rparen[(*i2i*)char[x]]", "\left.x\right}")>
+    <InlineData("lparen[(*i2i*)char[x]]", "\left\{x\right.")>
+    <InlineData("rparen[(*i2i*)char[x]]", "\left.x\right\}")>
     <InlineData("abs[char[x]]", "| x |")>
     <InlineData("abs[char[xy]]", "\left| \xy \right|")>
     <InlineData("sqrt[char[x]]", "\sqrt{x}")>
