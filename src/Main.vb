@@ -59,9 +59,9 @@ Module Main
         If MIFfileName = "" Then Exit Function
 
         If TeXfileName = "" Then
-            ' LastIndexOf is zero-based and Mid is one-based, so Mid starts at the dot. For
-            ' "doc.mif", LastIndexOf is 3, giving "doc" & " (parsed)" & ".mif".
-            TeXfileName = Left(MIFfileName, MIFfileName.LastIndexOf("."c)) & " (parsed)" & Mid(MIFfileName, MIFfileName.LastIndexOf("."c) + 1)
+            ' The tag goes before the extension, if any. For "doc.mif", this gives "doc" &
+            ' " (parsed)" & ".mif"; for "doc", "doc (parsed)".
+            TeXfileName = Left(MIFfileName, Len(MIFfileName) - Len(Path.GetExtension(MIFfileName))) & " (parsed)" & Path.GetExtension(MIFfileName)
         End If
 
         ' Maps an equation object ID to its MathFullForm expression, or to "N/A" when that ID was

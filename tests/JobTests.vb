@@ -89,6 +89,11 @@ Public Class JobTests
             "> #MIF eqn ID 8: plus[char[a],minus[char[b]]]",
             "  <AFrame 9>",
             "  <AFrame 10>"}, File.ReadAllLines(Path.Combine(folder, "doc (parsed).mif")))
+
+        ' A name with no extension takes the tag at its end.
+        File.WriteAllLines(Path.Combine(folder, "doc"), Source)
+        Assert.Equal(0, Run(Path.Combine(folder, "doc")).Code)
+        Assert.Equal(File.ReadAllLines(Path.Combine(folder, "doc (parsed).mif")), File.ReadAllLines(Path.Combine(folder, "doc (parsed)")))
     End Sub
 
     ''' <summary>A DestFile that starts with "/" is read as a switch, so the names are relative.</summary>
