@@ -146,7 +146,7 @@ Module Main
     ''' </summary>
     Private Function MIF2TeX(ByVal MIF As String) As String
 
-        Dim c, UpperIndex, LowerIndex, fstr, pi As Integer
+        Dim c, UpperIndex, LowerIndex, bracketStyle, primeCount As Integer
         Dim openObj As Boolean
         Dim buff, f, fexit As String
         Dim r As New Collection
@@ -211,8 +211,8 @@ Module Main
                         ' When the operand starts with "(*i<digit>i*)", the digit at position 4
                         ' picks the bracket style: 0 round, 1 square, 2 brace. Only those three
                         ' digits produce output.
-                        If r.Item(1) Like "([*]i#i[*])*" Then fstr = Mid(r.Item(1), 4, 1) Else fstr = 0
-                        Select Case fstr
+                        If r.Item(1) Like "([*]i#i[*])*" Then bracketStyle = Mid(r.Item(1), 4, 1) Else bracketStyle = 0
+                        Select Case bracketStyle
                             Case 0
                                 cmmd = "\left(" & f & "\right)"
                             Case 1
@@ -221,8 +221,8 @@ Module Main
                                 cmmd = "\left\{" & f & "\right\}"
                         End Select
                     Case "lparen"
-                        If r.Item(1) Like "([*]i#i[*])*" Then fstr = Mid(r.Item(1), 4, 1) Else fstr = 0
-                        Select Case fstr
+                        If r.Item(1) Like "([*]i#i[*])*" Then bracketStyle = Mid(r.Item(1), 4, 1) Else bracketStyle = 0
+                        Select Case bracketStyle
                             Case 0
                                 cmmd = "\left(" & f & "\right."
                             Case 1
@@ -231,8 +231,8 @@ Module Main
                                 cmmd = "\left\{" & f & "\right."
                         End Select
                     Case "rparen"
-                        If r.Item(1) Like "([*]i#i[*])*" Then fstr = Mid(r.Item(1), 4, 1) Else fstr = 0
-                        Select Case fstr
+                        If r.Item(1) Like "([*]i#i[*])*" Then bracketStyle = Mid(r.Item(1), 4, 1) Else bracketStyle = 0
+                        Select Case bracketStyle
                             Case 0
                                 cmmd = "\left." & f & "\right)"
                             Case 1
@@ -408,8 +408,8 @@ Module Main
                                 ' Operand 1 is rewrapped as a char, and operand 3 gives the number
                                 ' of primes. "char«f,y,2»" gives "f''"; operand 2 is ignored.
                                 cmmd = MIF2TeX("char«" + r.Item(1) + "»")
-                                pi = MIF2TeX(r.Item(3))
-                                For c = 1 To pi
+                                primeCount = MIF2TeX(r.Item(3))
+                                For c = 1 To primeCount
                                     cmmd = cmmd & "'"
                                 Next
                                 Return cmmd
@@ -417,8 +417,8 @@ Module Main
                                 ' Operand 6 is the base and operand 2 the prime count. Operand 1
                                 ' picks the accent: "4" vec, "5" widehat, anything else none.
                                 cmmd = MIF2TeX(r.Item(6))
-                                pi = MIF2TeX(r.Item(2))
-                                For c = 1 To pi
+                                primeCount = MIF2TeX(r.Item(2))
+                                For c = 1 To primeCount
                                     cmmd = cmmd & "'"
                                 Next
                                 f = MIF2TeX(r.Item(1))
