@@ -148,7 +148,7 @@ Module Main
 
         Dim c, UpperIndex, LowerIndex, bracketStyle, primeCount As Integer
         Dim openObj As Boolean
-        Dim buff, f, fexit As String
+        Dim buff, f, f2 As String
         Dim r As New Collection
         Dim cmmd As String = ""
         Dim group As String = ""
@@ -273,36 +273,36 @@ Module Main
                 End Select
             Case 2  ' (op) or [[(op)(args)][(arg)]] - binary operator or special case
                 f = MIF2TeX(r.Item(1))
-                fexit = MIF2TeX(r.Item(2))
+                f2 = MIF2TeX(r.Item(2))
                 Select Case group
                     Case "comma"
-                        cmmd = f & ", " & fexit
+                        cmmd = f & ", " & f2
                     Case "equal"
-                        cmmd = f & " = " & fexit
+                        cmmd = f & " = " & f2
                     Case "greaterthan"
-                        cmmd = f & " > " & fexit
+                        cmmd = f & " > " & f2
                     Case "lessthan"
-                        cmmd = f & " < " & fexit
+                        cmmd = f & " < " & f2
                     Case "notequal"
-                        cmmd = f & " \neq " & fexit
+                        cmmd = f & " \neq " & f2
                     Case "times"
-                        cmmd = f & " " & fexit
+                        cmmd = f & " " & f2
                     Case "plus"
                         ' Avoids "a + -b" when the second term already carries its own sign.
-                        If Left(fexit, 1) = "-" Or Left(fexit, 3) = "\pm" Or Left(fexit, 3) = "\mp" Then
-                            cmmd = f & " " & fexit
+                        If Left(f2, 1) = "-" Or Left(f2, 3) = "\pm" Or Left(f2, 3) = "\mp" Then
+                            cmmd = f & " " & f2
                         Else
-                            cmmd = f & " + " & fexit
+                            cmmd = f & " + " & f2
                         End If
                     Case "cross"
-                        cmmd = f & " \times " & fexit
+                        cmmd = f & " \times " & f2
                     Case "fract"
                         ' Two single-character operands use an inline slash; anything longer gets
                         ' a sized delimiter.
-                        If Len(f) = 1 And Len(fexit) = 1 Then
-                            cmmd = f & "/" & fexit
+                        If Len(f) = 1 And Len(f2) = 1 Then
+                            cmmd = f & "/" & f2
                         Else
-                            cmmd = f & " \left/ " & fexit & " \right."
+                            cmmd = f & " \left/ " & f2 & " \right."
                         End If
                     Case "function"
                         ' A derivative operator's output contains "\," as a placeholder, and the
@@ -311,42 +311,42 @@ Module Main
                         If r.Item(1) Like "oppartial*" Or r.Item(1) Like "([*]*[*])oppartial*" Or r.Item(1) Like "optotal*" Or r.Item(1) Like "([*]*[*])optotal*" Then
                             ' Perform topological snip
                             s = InStr(f, "\,")
-                            cmmd = Left(f, s - 1) & fexit & Mid(f, s + 2)
+                            cmmd = Left(f, s - 1) & f2 & Mid(f, s + 2)
                         Else
-                            If Len(fexit) = 1 Then
-                                cmmd = f & "(" & fexit & ")"
+                            If Len(f2) = 1 Then
+                                cmmd = f & "(" & f2 & ")"
                             Else
-                                cmmd = f & " \left( " & fexit & " \right)"
+                                cmmd = f & " \left( " & f2 & " \right)"
                             End If
                         End If
                     Case "oppartial"
-                        If Len(fexit) = 1 Then
-                            cmmd = "{\partial^" & fexit & " \, \over \partial " & f & "}"
+                        If Len(f2) = 1 Then
+                            cmmd = "{\partial^" & f2 & " \, \over \partial " & f & "}"
                         Else
-                            cmmd = "{\partial^{" & fexit & "}\, \over \partial " & f & "}"
+                            cmmd = "{\partial^{" & f2 & "}\, \over \partial " & f & "}"
                         End If
                     Case "optotal"
-                        If Len(fexit) = 1 Then
-                            cmmd = "{d^" & fexit & " \, \over d " & f & "}"
+                        If Len(f2) = 1 Then
+                            cmmd = "{d^" & f2 & " \, \over d " & f & "}"
                         Else
-                            cmmd = "{d^{" & fexit & "}\, \over d " & f & "}"
+                            cmmd = "{d^{" & f2 & "}\, \over d " & f & "}"
                         End If
                     Case "lim"
-                        cmmd = "\lim_{" & fexit & "} " & f
+                        cmmd = "\lim_{" & f2 & "} " & f
                     Case "num"    ' SPECIAL CASE: Numeric variable or value
                         ' The second operand is a delimited literal; its first and last characters
                         ' are dropped.
-                        cmmd = Mid(fexit, 2, Len(fexit) - 2)
+                        cmmd = Mid(f2, 2, Len(f2) - 2)
                     Case "power"
-                        If Len(fexit) = 1 Then           ' SPECIAL CASE: Excluded round-brackets
-                            cmmd = f & "^" & fexit
+                        If Len(f2) = 1 Then           ' SPECIAL CASE: Excluded round-brackets
+                            cmmd = f & "^" & f2
                         Else
-                            cmmd = f & "^{" & fexit & "}"
+                            cmmd = f & "^{" & f2 & "}"
                         End If
                     Case "substitution"
-                        cmmd = "\left. " & f & " \right|_{" & fexit & "}"
+                        cmmd = "\left. " & f & " \right|_{" & f2 & "}"
                     Case Else
-                        cmmd = "{" & f & " \" & group & " " & fexit & "}"
+                        cmmd = "{" & f & " \" & group & " " & f2 & "}"
                 End Select
             Case Else   ' Binary or n-ary operator
                 Select Case group
