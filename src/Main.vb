@@ -14,7 +14,7 @@ Module Main
     Public Function Main(cmdArgs As String()) As Integer
 
         Dim objID As String
-        Dim L As Integer = 0
+        Dim exitCode As Integer = 0
         Dim MIFfileName As String = ""
         Dim TeXfileName As String = ""
         Dim KeepObjs As Boolean = False
@@ -66,7 +66,7 @@ Module Main
 
         ' Maps an equation object ID to its MathFullForm expression, or to "N/A" when that ID was
         ' seen twice.
-        Dim ptr As New Dictionary(Of String, String)
+        Dim equations As New Dictionary(Of String, String)
 
         Try
             Using mifFile As New StreamReader(MIFfileName), texFile As New StreamWriter(TeXfileName)
@@ -93,27 +93,27 @@ Module Main
                         Loop
                         ' A repeated ID makes the mapping ambiguous, so the equation is marked
                         ' "N/A" and its frames are copied untranslated.
-                        If ptr.ContainsKey(objID) Then
-                            ptr(objID) = "N/A"
+                        If equations.ContainsKey(objID) Then
+                            equations(objID) = "N/A"
                         Else
                             ' "<MathFullForm `" is 15 characters. Taking Len-16 characters from
                             ' position 16 drops the closing quote. For "<MathFullForm `x'", this
                             ' gives "x".
                             lrec = Mid(rec, 16, Len(rec) - 16)
-                            ptr.Add(objID, lrec)
+                            equations.Add(objID, lrec)
                         End If
                     ElseIf lrec Like "<AFrame *>" Then
                         ' "<AFrame " is 8 characters. For "<AFrame 12>" (length 11), Mid(9, 2)
                         ' gives "12".
                         objID = Mid(lrec, 9, Len(lrec) - 9)
-                        If ptr.ContainsKey(objID) Then
-                            If ptr(objID) <> "N/A" Then
-                                lrec = ptr(objID).Replace("["c, "«"c).Replace("]"c, "»"c)
+                        If equations.ContainsKey(objID) Then
+                            If equations(objID) <> "N/A" Then
+                                lrec = equations(objID).Replace("["c, "«"c).Replace("]"c, "»"c)
                                 ' Opens a String record with the TeX between dollar signs; the
                                 ' next line closes it and appends the original expression as a MIF
                                 ' comment.
                                 texFile.WriteLine("<String `$ " & MIFencode(MIF2TeX(lrec)) & " $'")
-                                texFile.WriteLine("> #MIF eqn ID " & objID & ": " & ptr(objID))
+                                texFile.WriteLine("> #MIF eqn ID " & objID & ": " & equations(objID))
                                 ' Without /K the frame reference line itself is not written, so
                                 ' the String replaces it. With /K both are written.
                                 If Not KeepObjs Then Continue While
@@ -124,20 +124,20 @@ Module Main
                     End If
                     texFile.WriteLine(rec)
                 End While
-                ptr = Nothing
+                equations = Nothing
             End Using
 
         Catch ex As Exception
 
             Console.WriteLine("An unexpected error occurred:")
             Console.WriteLine(ex.Message)
-            L = -1   ' Error exit
+            exitCode = -1   ' Error exit
         End Try
 
 
         ' Successful conclusion
-        If cmdArgs.Length = 0 AndAlso L = 0 Then MsgBox("Operation successful.")
-        Return L
+        If cmdArgs.Length = 0 AndAlso exitCode = 0 Then MsgBox("Operation successful.")
+        Return exitCode
     End Function
     ''' <summary>
     ''' Recursively translates one expression. The text before the last top-level « is the operator
