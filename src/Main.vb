@@ -99,8 +99,7 @@ Module Main
                             ' "<MathFullForm `" is 15 characters. Taking Len-16 characters from
                             ' position 16 drops the closing quote. For "<MathFullForm `x'", this
                             ' gives "x".
-                            lrec = Mid(rec, 16, Len(rec) - 16)
-                            equations.Add(objID, lrec)
+                            equations.Add(objID, Mid(rec, 16, Len(rec) - 16))
                         End If
                     ElseIf lrec Like "<AFrame *>" Then
                         ' "<AFrame " is 8 characters. For "<AFrame 12>" (length 11), Mid(9, 2)
@@ -108,11 +107,10 @@ Module Main
                         objID = Mid(lrec, 9, Len(lrec) - 9)
                         If equations.ContainsKey(objID) Then
                             If equations(objID) <> "N/A" Then
-                                lrec = equations(objID).Replace("["c, "«"c).Replace("]"c, "»"c)
                                 ' Opens a String record with the TeX between dollar signs; the
                                 ' next line closes it and appends the original expression as a MIF
                                 ' comment.
-                                texFile.WriteLine("<String `$ " & MIFencode(MIF2TeX(lrec)) & " $'")
+                                texFile.WriteLine("<String `$ " & MIFencode(MIF2TeX(equations(objID).Replace("["c, "«"c).Replace("]"c, "»"c))) & " $'")
                                 texFile.WriteLine("> #MIF eqn ID " & objID & ": " & equations(objID))
                                 ' Without /K the frame reference line itself is not written, so
                                 ' the String replaces it. With /K both are written.
